@@ -5,7 +5,7 @@ Module Main
     Dim cadOk As Boolean
 
     <STAThread()>
-    Public Sub Run()
+    Public Sub Main()
         WriteLine("This is Autocad interface,by jdoe,Example University.")
         Dim arg As String
         ' Each argument is one whole command, so its parameters must be joined by commas with no
@@ -18,7 +18,7 @@ Module Main
             System.Windows.Forms.Application.DoEvents()
             System.Windows.Forms.Application.DoEvents()
         Next
-        End
+        If My.Application.CommandLineArgs.Count > 0 Then End
 
         While True
             WriteLine("please input command:")
