@@ -29,9 +29,9 @@ Namespace AutoCAD
             ZoomedToAll = True
         End Sub
 
-        Public Sub ZoomWindow(ByVal lowerLeft As Double(), ByVal upperRight As Double())
-            ZoomCorner1 = lowerLeft
-            ZoomCorner2 = upperRight
+        Public Sub ZoomWindow(ByVal corner1 As Double(), ByVal corner2 As Double())
+            ZoomCorner1 = corner1
+            ZoomCorner2 = corner2
             ZoomedToAll = False
         End Sub
 

@@ -1,5 +1,3 @@
-Imports Xunit
-
 ' The jobs as the program joins them: each command goes through Main.autocad, and the drawing is
 ' read back from the running AutoCAD stand-in, attached to as the program attaches to it.
 Public Class JobTests

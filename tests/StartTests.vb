@@ -1,5 +1,3 @@
-Imports Xunit
-
 ' Starts the built program as a user does, under Mono, and reads what it prints.
 Public Class StartTests
     Private Shared Function Start(ByVal arguments As String) As Process
