@@ -26,10 +26,10 @@ Public Class JobTests
         Return GetObject(, "AutoCAD.Application").ActiveDocument
     End Function
 
-    Private Shared Function Exported(ByVal ParamArray commands As String()) As String()
+    ' Runs the getEntities command with a new temporary file in place of {0}, and reads that file.
+    Private Shared Function Exported(ByVal command As String) As String()
         Dim file As String = IO.Path.GetTempFileName()
-        Dim replies As String() = Run(commands.Select(Function(command) String.Format(command, file)).ToArray())
-        Assert.Equal("getEntities,OK", replies.Last())
+        Assert.Equal("getEntities,OK", Run(String.Format(command, file)).Last())
         Return IO.File.ReadAllLines(file)
     End Function
 
