@@ -279,7 +279,7 @@ Public Class AutocadCom
         ' Same terminator as writeAutoCadLayers, so readers can detect the end.
         file.WriteLine("  ")
         file.WriteLine("Autocad Eof")
-        file.Close()
+        If filename <> "Console" Then file.Close()
 
     End Sub
     Sub AddEntity(ByVal command As String)

@@ -226,7 +226,7 @@ Public Class VbAutocad
         ' Readers rely on this end marker. The export file and the layer file both end with it.
         file.WriteLine("  ")
         file.WriteLine("Autocad Eof")
-        file.Close()
+        If filename <> "Console" Then file.Close()
     End Sub
     Public Sub AddEntity(ByVal command As String)
         Dim sValues As String() = command.Split(",")

@@ -1,15 +1,8 @@
 ' The jobs as the program joins them: each command goes through Main.autocad, and the drawing is
 ' read back from the running AutoCAD stand-in, attached to as the program attaches to it.
 Public Class JobTests
-    ' writeAutoCad closes the console writer that it wrote to; this one stays readable.
-    Private Class Screen
-        Inherits IO.StringWriter
-        Protected Overrides Sub Dispose(ByVal disposing As Boolean)
-        End Sub
-    End Class
-
     Private Shared Function Run(ByVal ParamArray commands As String()) As String()
-        Dim screen As New Screen
+        Dim screen As New IO.StringWriter
         Dim before As IO.TextWriter = Console.Out
         Console.SetOut(screen)
         Try
@@ -140,5 +133,15 @@ Public Class JobTests
         older.AddEntity("3dmesh,0,0,0,1,0,0,1,1,0,0,1,0")
         Assert.Equal("0,walls", older.getLayerNames())
         Assert.Equal({0.0, 0, 0, 1, 0, 0, 0, 1, 0, 1, 1, 0}, CType(Drawing().ModelSpace(0), AutoCAD.Mesh).Coordinates)
+        Dim screen As New IO.StringWriter
+        Dim before As IO.TextWriter = Console.Out
+        Console.SetOut(screen)
+        Try
+            older.writeAutoCad("Console", 0, 0, "0")
+            Console.WriteLine("after")
+        Finally
+            Console.SetOut(before)
+        End Try
+        Assert.EndsWith("Autocad Eof" & Environment.NewLine & "after", screen.ToString().TrimEnd())
     End Sub
 End Class
