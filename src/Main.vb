@@ -23,6 +23,7 @@ Module Main
         While True
             WriteLine("please input command:")
             s = ReadLine()
+            If s Is Nothing Then End
 
             autocad(s)
             System.Windows.Forms.Application.DoEvents()

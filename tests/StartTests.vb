@@ -9,9 +9,10 @@ Public Class StartTests
     End Function
 
     Private Shared Function Lines(ByVal program As Process) As String()
-        Dim printed As String = program.StandardOutput.ReadToEnd()
-        Assert.True(program.WaitForExit(30000), "the program did not end")
-        Return printed.Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
+        Dim ended As Boolean = program.WaitForExit(30000)
+        If Not ended Then program.Kill()
+        Assert.True(ended, "the program did not end")
+        Return program.StandardOutput.ReadToEnd().Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
     End Function
 
     <Fact>
@@ -22,11 +23,15 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub ReadsTypedCommandsUntilExit()
+    Public Sub ReadsTypedCommandsUntilExitOrTheEndOfInput()
         Dim program As Process = Start("")
         program.StandardInput.Write("getCad" & vbLf & "addLayer" & vbLf & "exit" & vbLf)
         program.StandardInput.Close()
         Assert.Equal({"This is Autocad interface,by jdoe,Example University.", "please input command:", "getCad,OK",
                       "please input command:", "addLayer,Err", "please input command:"}, Lines(program))
+        program = Start("")
+        program.StandardInput.Write("getCad" & vbLf)
+        program.StandardInput.Close()
+        Assert.Equal({"This is Autocad interface,by jdoe,Example University.", "please input command:", "getCad,OK", "please input command:"}, Lines(program))
     End Sub
 End Class
