@@ -1,18 +1,25 @@
 ' The jobs as the program joins them: each command goes through Main.autocad, and the drawing is
 ' read back from the running AutoCAD stand-in, attached to as the program attaches to it.
 Public Class JobTests
-    Private Shared Function Run(ByVal ParamArray commands As String()) As String()
+    ' What the work prints to standard output, a line each.
+    Private Shared Function Printed(ByVal work As Action) As String()
         Dim screen As New IO.StringWriter
         Dim before As IO.TextWriter = Console.Out
         Console.SetOut(screen)
         Try
-            For Each command As String In commands
-                Main.autocad(command)
-            Next
+            work()
         Finally
             Console.SetOut(before)
         End Try
         Return screen.ToString().Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
+    End Function
+
+    Private Shared Function Run(ByVal ParamArray commands As String()) As String()
+        Return Printed(Sub()
+                           For Each command As String In commands
+                               Main.autocad(command)
+                           Next
+                       End Sub)
     End Function
 
     Private Shared Function Drawing() As AutoCAD.Document
@@ -133,15 +140,9 @@ Public Class JobTests
         older.AddEntity("3dmesh,0,0,0,1,0,0,1,1,0,0,1,0")
         Assert.Equal("0,walls", older.getLayerNames())
         Assert.Equal({0.0, 0, 0, 1, 0, 0, 0, 1, 0, 1, 1, 0}, CType(Drawing().ModelSpace(0), AutoCAD.Mesh).Coordinates)
-        Dim screen As New IO.StringWriter
-        Dim before As IO.TextWriter = Console.Out
-        Console.SetOut(screen)
-        Try
-            older.writeAutoCad("Console", 0, 0, "0")
-            Console.WriteLine("after")
-        Finally
-            Console.SetOut(before)
-        End Try
-        Assert.EndsWith("Autocad Eof" & Environment.NewLine & "after", screen.ToString().TrimEnd())
+        Assert.Equal({"  ", "Autocad Eof", "after"}, Printed(Sub()
+                                                                 older.writeAutoCad("Console", 0, 0, "0")
+                                                                 Console.WriteLine("after")
+                                                             End Sub))
     End Sub
 End Class
