@@ -33,17 +33,17 @@ Module Main
         End While
 
     End Sub
-    Public Sub autocad(ByVal sss As [String])
-        If sss = "exit" Then
+    Public Sub autocad(ByVal command As String)
+        If command = "exit" Then
             End
         End If
 
         ' This reply does not end the handling, so "hi!" also reaches the connection check below.
-        If sss = "hi!" Then
-            WriteLine(sss + ",OK")
+        If command = "hi!" Then
+            WriteLine(command + ",OK")
         End If
-        'sss为输入指令,split as parameter spliter
-        Dim words() As String = Split(sss, ",")
+        'command为输入指令,split as parameter spliter
+        Dim words() As String = Split(command, ",")
         'words是输入参数,第一个参数是命令,后面为实际命令
         Select Case words(0)
             Case "getCad"
@@ -98,7 +98,7 @@ Module Main
                 WriteLine(words(0) + ",OK")
             Case "draw"
                 ' The whole input line, including the command name, is passed on for parsing.
-                mycad.AddEntity(sss)
+                mycad.AddEntity(command)
                 WriteLine(words(0) + ",OK")
             Case "newDocument"
                 mycad.newDocument()
@@ -107,7 +107,7 @@ Module Main
                 mycad.zoomAll()
                 WriteLine(words(0) + ",OK")
             Case "zoom2p"
-                mycad.zoom2Points(sss)
+                mycad.zoom2Points(command)
                 WriteLine(words(0) + ",OK")
             Case "update"
                 mycad.update()
