@@ -382,7 +382,7 @@ Public Class AutocadCom
 
             orig(0) = Val(V1(6))
             orig(1) = Val(V1(7))
-            orig(2) = Val(0)
+            orig(2) = 0
 
             Dim radius As Double = Val(V1(8))
             ' Angles come in degrees, e.g. 90 becomes about 1.5708 radians. The arc is always
@@ -403,7 +403,7 @@ Public Class AutocadCom
 
             orig(0) = Val(V1(6))
             orig(1) = Val(V1(7))
-            orig(2) = Val(0)
+            orig(2) = 0
 
             Dim radius As Double = Val(V1(8))
             Dim obj_res As Object
